@@ -551,6 +551,12 @@ Public Class DRARALIOSecurityProvider
 #End Region
 
     Public Shared Function ToStringExt() As String
+        ' One line for each project-dependent resulting policy: its key, then the policy.
+        Dim tString As New System.Text.StringBuilder
+        For Each x As KeyValuePair(Of String, DRARALIOSecurityPolicy) In SecPolicesProjectDependend
+            tString.AppendLine(x.Key & " " & x.Value.ToString)
+        Next
+        Return tString.ToString
     End Function
 
 End Class

@@ -142,7 +142,7 @@ Public Class RootSecurityProvider
                 ' in this class resets m_IsInAdminGroup to False.
                 If grp.Name.ToLower = "sg admin" Then
                     m_IsInAdminGroup = True
-                    m_AdminGroupPolicy = New SecurityPolicy(0, "ADMIN", True, True, 0, "ADMIN", grp)
+                    m_AdminGroupPolicy = New DRARALIOSecurityPolicy(0, "ADMIN", True, True, 0, "ADMIN", grp)
                 End If
                 ' For a duplicate group ID the first row is kept and the duplicate is only
                 ' reported.
@@ -182,8 +182,9 @@ Public Class RootSecurityProvider
                     PRJKEY = CStr(row("RKV_KEY"))
                     s = rv(PRJKEY)
                     ' Each project maps to a comma-terminated list of group IDs. Rows for project
-                    ' K with GIDs 3, 7 and 3 give "3,7,".
-                    If Not s.Contains(CStr(row("GID") & ",")) Then
+                    ' K with GIDs 3, 7 and 3 give "3,7,". Whole entries are compared, so "3," is
+                    ' not found inside "13,".
+                    If Not ("," & s).Contains(CStr("," & row("GID") & ",")) Then
                         rv(PRJKEY) = CStr(s & row("GID") & ",")
                     End If
                 Else
@@ -274,7 +275,7 @@ Public Class RootSecurityProvider
     End Sub
 
     Private Shared Sub DisplayLog(ByVal msg As String, ByVal style As Microsoft.VisualBasic.MsgBoxStyle, ByVal title As String)
-
+        MsgBox(msg, style, title)
     End Sub
 
 End Class
