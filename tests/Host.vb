@@ -1,5 +1,4 @@
 Imports System.Security.Principal
-
 Imports System.Windows.Forms
 Imports GarlaRen
 Imports TORTERIO.XMLStructure
