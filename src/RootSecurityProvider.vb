@@ -104,6 +104,8 @@ Public Class RootSecurityProvider
                 Else
                     strBuilder.Append(My.Resources.msgUserNotFound)
                 End If
+            Else
+                strBuilder.Append(My.Resources.msgErrorLoadSecData)
             End If
         Catch ex As Exception
             DisplayLog("Fehler beim Initialisieren der Programmsicherheit!", MsgBoxStyle.Critical, "Fehler...")
@@ -129,6 +131,7 @@ Public Class RootSecurityProvider
                 m_HasErrors = False
             End If
         End Try
+        Return Not m_HasErrors
     End Function
 
     Private Function LoadGroups(ByVal ds As TORTERIODataSource, ByVal UID As Integer) As Dictionary(Of Integer, IGroup)

@@ -39,9 +39,14 @@ Namespace TORTERIO.XMLStructure
             End Get
         End Property
 
+        ''' <summary>Opens the connection; False when it cannot be opened.</summary>
         Public Function OpenConnection() As Boolean
-            If Not ConnOpen Then Connection.Open()
-            Return True
+            Try
+                If Not ConnOpen Then Connection.Open()
+                Return True
+            Catch ex As DbException
+                Return False
+            End Try
         End Function
 
         Public Sub CloseConnection()

@@ -29,6 +29,7 @@ Public Class LoadingTests
     <Theory>
     <InlineData("no project")>
     <InlineData("other source")>
+    <InlineData("no connection")>
     <InlineData("unknown user")>
     <InlineData("no group")>
     <InlineData("load error")>
@@ -39,6 +40,9 @@ Public Class LoadingTests
                 Create("DOM\alice")
             Case "other source"
                 Load(Rows, source:="Andere")
+            Case "no connection"
+                XMLProject.ActiveProject = New XMLProject(New TORTERIODataSource("DRARALIO_SQLServer", "/nonexistent/security.db"))
+                Create("DOM\alice")
             Case "unknown user"
                 Load(Rows, user:="DOM\bob")
             Case "no group"
