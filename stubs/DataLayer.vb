@@ -75,7 +75,7 @@ Namespace TORTERIO.BLL
         Public Shared Sub WriteLog(ByVal ds As XMLStructure.TORTERIODataSource, ByVal UserID As Integer, ByVal Application As String,
                                    ByVal RKVId As String, ByVal Action As String, ByVal Info As String, ByVal Remark As String, ByVal Success As Boolean)
             Dim wasOpen As Boolean = ds.ConnOpen
-            ds.OpenConnection()
+            If Not wasOpen Then ds.Connection.Open()
             Try
                 Using command As DbCommand = ds.Connection.CreateCommand()
                     command.CommandText = "INSERT INTO ixTrace (UserID, Application, RKVId, Action, Info, Remark, Success, LogTime) " &
