@@ -346,11 +346,8 @@ Public Class DRARALIOSecurityProvider
 
         Dim SecurityPolicies As Dictionary(Of Integer, ISecurityPolicy) = m_ProviderInstance.GetSecurityPoliciesProjectDependend(ProvidedName, RKVId)
         Dim tmp As New Dictionary(Of Integer, DRARALIOSecurityPolicy)
-        ' Keys are Integer. The String loop variable and CInt send each key through its text
-        ' form and back, so the result keeps the same keys.
-        For Each x As String In SecurityPolicies.Keys
-            Dim CurrQItem As ISecurityPolicy = SecurityPolicies(CInt(x))
-            tmp.Add(x, DRARALIOPolicyFromIPolicy(CurrQItem))
+        For Each x As Integer In SecurityPolicies.Keys
+            tmp.Add(x, DRARALIOPolicyFromIPolicy(SecurityPolicies(x)))
         Next
 
         Return tmp
@@ -408,9 +405,8 @@ Public Class DRARALIOSecurityProvider
         ' project-independent policies.
         Dim SecurityPolicies As Dictionary(Of Integer, ISecurityPolicy) = m_ProviderInstance.GetSecurityPolicies(ProvidedName)
         Dim tmp As New Dictionary(Of Integer, DRARALIOSecurityPolicy)
-        For Each x As String In SecurityPolicies.Keys
-            Dim CurrQItem As ISecurityPolicy = SecurityPolicies(CInt(x))
-            tmp.Add(x, DRARALIOPolicyFromIPolicy(CurrQItem))
+        For Each x As Integer In SecurityPolicies.Keys
+            tmp.Add(x, DRARALIOPolicyFromIPolicy(SecurityPolicies(x)))
         Next
 
         Return tmp
