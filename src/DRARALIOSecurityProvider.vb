@@ -377,13 +377,11 @@ Public Class DRARALIOSecurityProvider
     Public Overloads Shared Function GetInheritedSecPolicyProjectDependend(ByVal ProvidedName As String) As DRARALIOSecurityPolicy
         ' Overloads pass straight to the provider. A Nothing policy, or one without a group,
         ' makes the conversion throw.
-        Dim x As ISecurityPolicy = m_ProviderInstance.GetInheritedSecPolicyProjectDependend(ProvidedName)
-        Return DRARALIOPolicyFromIPolicy(x)
+        Return DRARALIOPolicyFromIPolicy(m_ProviderInstance.GetInheritedSecPolicyProjectDependend(ProvidedName))
     End Function
 
     Public Overloads Shared Function GetInheritedSecPolicyProjectDependend(ByVal ProvidedName As String, ByVal RKVId As String) As DRARALIOSecurityPolicy
-        Dim x As ISecurityPolicy = m_ProviderInstance.GetInheritedSecPolicyProjectDependend(ProvidedName, RKVId)
-        Return DRARALIOPolicyFromIPolicy(x)
+        Return DRARALIOPolicyFromIPolicy(m_ProviderInstance.GetInheritedSecPolicyProjectDependend(ProvidedName, RKVId))
     End Function
 
     ''' <summary>
@@ -393,9 +391,7 @@ Public Class DRARALIOSecurityProvider
     Public Overloads Shared Function GetInheritedSecPolicyProjectDependend(ByVal ProvidedName As String, ByVal RKVIds As String()) As DRARALIOSecurityPolicy
 
 
-        Dim x As ISecurityPolicy = m_ProviderInstance.GetInheritedSecPolicyProjectDependend(ProvidedName, RKVIds)
-
-        Return DRARALIOPolicyFromIPolicy(x)
+        Return DRARALIOPolicyFromIPolicy(m_ProviderInstance.GetInheritedSecPolicyProjectDependend(ProvidedName, RKVIds))
     End Function
 
     ' global == projectindepenend
@@ -413,8 +409,7 @@ Public Class DRARALIOSecurityProvider
     End Function
 
     Public Shared Function GetInheritedSecPolicy(ByVal ProvidedName As String) As DRARALIOSecurityPolicy
-        Dim x As ISecurityPolicy = m_ProviderInstance.GetInheritedSecPolicy(ProvidedName)
-        Return DRARALIOPolicyFromIPolicy(x)
+        Return DRARALIOPolicyFromIPolicy(m_ProviderInstance.GetInheritedSecPolicy(ProvidedName))
     End Function
 
     Public Shared ReadOnly Property CurrentUser() As ixFMSUser
@@ -445,10 +440,7 @@ Public Class DRARALIOSecurityProvider
             ' every access.
             Dim tmp As New Dictionary(Of String, DRARALIOSecurityPolicy)
             For Each x As String In m_ProviderInstance.SecPolicesProjectDependend.Keys
-                Dim tPol As ISecurityPolicy = m_ProviderInstance.SecPolicesProjectDependend(x)
-
-                tmp.Add(x, DRARALIOPolicyFromIPolicy(tPol))
-
+                tmp.Add(x, DRARALIOPolicyFromIPolicy(m_ProviderInstance.SecPolicesProjectDependend(x)))
             Next
             Return tmp
         End Get
