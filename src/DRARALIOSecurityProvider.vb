@@ -355,13 +355,13 @@ Public Class DRARALIOSecurityProvider
 
     Public Overloads Shared Function GetSecurityPoliciesProjectDependend(ByVal ProvidedName As String) As Dictionary(Of Integer, DRARALIOSecurityPolicy)
 
-        Dim RZ As String
+        Dim fileName As String
         If ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc IsNot Nothing Then
-            RZ = IO.Path.GetFileNameWithoutExtension(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.XMLPath)
+            fileName = IO.Path.GetFileNameWithoutExtension(ISH.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.XMLPath)
 
             ' The project id comes from the current document's file name with underscores
             ' turned into hyphens. For example, 12_345.xml gives 12-345.
-            Return GetSecurityPoliciesProjectDependend(ProvidedName, RZ.Replace("_", "-"))
+            Return GetSecurityPoliciesProjectDependend(ProvidedName, fileName.Replace("_", "-"))
         Else
 
             'Return default
