@@ -11,7 +11,7 @@ Public Class RootSecurityProvider
             m_HasErrors = False
 
             If XMLProject.ActiveProject IsNot Nothing Then
-              Dim tds As TORTERIODataSource = XMLProject.ActiveProject.GetDataSource(My.Settings.DataSorce)
+                Dim tds As TORTERIODataSource = XMLProject.ActiveProject.GetDataSource(My.Settings.DataSorce)
                 If tds IsNot Nothing Then
                     LoadSecurityData(tds)
                     ' These run after LoadSecurityData because they need m_UID and m_CurrentUser.
@@ -207,7 +207,7 @@ Public Class RootSecurityProvider
         Dim rv As New Dictionary(Of Integer, ISecurityPolicy)()
         Try
 
-            'Groups - Projects
+            'Groups - Policies
             Dim gids As String = ""
             For Each i In Groups.Keys
                 gids &= i & ","
